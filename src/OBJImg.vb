@@ -542,10 +542,6 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
     ''' </summary>
     Public Function BuildShadow(ByVal wi As Integer, ByVal hi As Integer) As Bitmap
 
-        Dim m_box As LMBox.OBJBox
-
-        m_box = New LMBox.OBJBox
-
         Dim w As Integer = wi - m_shadow_hozizontal
         Dim h As Integer = hi - m_shadow_vertical
 
@@ -557,7 +553,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         Dim radi As Integer
         If m_border_radius_check = False Then radi = 0 Else radi = m_border_radius
         Dim path As New Drawing2D.GraphicsPath()
-        m_box.AddRoundRect(path, 0, 0, w, h, radi + 1)
+        AddRoundRect(path, 0, 0, w, h, radi + 1)
 
         Dim bmp2 As Bitmap = New Bitmap(wi, hi, Imaging.PixelFormat.Format32bppArgb)
         Dim grframe As Graphics = Graphics.FromImage(bmp2)
