@@ -35,8 +35,8 @@ Namespace LMWebCreatorKernelRes11
     Public Class UCLibColorCombo
         Inherits UserControl
         Private m_kernel As CLMKernel
-        Private WithEvents cbo As New ComboBox With {.Width = 130}
-        Private WithEvents btnPalette As New Button With {.Text = "Palette...", .Width = 70}
+        Private WithEvents cbo As New ComboBox With {.Width = 80}
+        Private WithEvents btnPalette As New Button With {.Text = "...", .Width = 40}
         Private m_offset As Integer
         Public Property CheckBoxTrans As Boolean
         Public Property HideTrans As Boolean
