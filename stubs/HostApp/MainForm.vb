@@ -25,14 +25,13 @@ Public Class MainForm
 
         Dim menu As New MenuStrip
         Dim fileMenu As New ToolStripMenuItem("&File")
-        fileMenu.DropDownItems.Add(New ToolStripMenuItem("&Open", Nothing, Sub() OpenPage(), Keys.Control Or Keys.O))
-        fileMenu.DropDownItems.Add(New ToolStripMenuItem("&Save", Nothing, Sub() SavePage(), Keys.Control Or Keys.S))
-        fileMenu.DropDownItems.Add(New ToolStripMenuItem("&Publish", Nothing, Sub() Publish(), Keys.F5))
+        fileMenu.DropDownItems.AddRange({Item("&Open", Keys.Control Or Keys.O, Sub() OpenPage()), Item("&Save", Keys.Control Or Keys.S, Sub() SavePage()),
+                                         Item("&Publish", Keys.F5, Sub() Publish())})
         Dim insertMenu As New ToolStripMenuItem("&Insert")
-        insertMenu.DropDownItems.Add(New ToolStripMenuItem("&Image", Nothing, Sub() InsertImage(), Keys.Control Or Keys.I))
-        insertMenu.DropDownItems.Add(New ToolStripMenuItem("From &preset (JSON)...", Nothing, AddressOf PresetMenu_Click, Keys.Control Or Keys.Shift Or Keys.I))
+        insertMenu.DropDownItems.AddRange({Item("&Image", Keys.Control Or Keys.I, Sub() InsertImage()),
+                                           Item("From &preset (JSON)...", Keys.Control Or Keys.Shift Or Keys.I, AddressOf PresetMenu_Click)})
         Dim editMenu As New ToolStripMenuItem("&Edit")
-        editMenu.DropDownItems.Add(New ToolStripMenuItem("&Duplicate", Nothing, Sub() Duplicate(), Keys.Control Or Keys.D))
+        editMenu.DropDownItems.Add(Item("&Duplicate", Keys.Control Or Keys.D, Sub() Duplicate()))
         menu.Items.AddRange(New ToolStripItem() {fileMenu, insertMenu, editMenu})
 
         Dim status As New StatusStrip
@@ -46,6 +45,12 @@ Public Class MainForm
         MainMenuStrip = menu
         If File.Exists(Kernel.PageFile) Then OpenPage()
     End Sub
+
+    Private Shared Function Item(ByVal text As String, ByVal key As Keys, ByVal action As Action) As ToolStripItem
+        Dim menuItem As New ToolStripMenuItem(text) With {.ShortcutKeys = key}
+        AddHandler menuItem.Click, Sub() action()
+        Return menuItem
+    End Function
 
     Protected Overrides Sub OnFormClosed(ByVal e As FormClosedEventArgs)
         ' The element tabs belong to this window's tab control and go with it.
@@ -93,7 +98,7 @@ Public Class MainForm
         Return obj
     End Function
 
-    Private Sub PresetMenu_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub PresetMenu_Click()
         Using dlg As New OpenFileDialog With {.Filter = "Presets|*.json", .InitialDirectory = Kernel.ProjectPath}
             If dlg.ShowDialog(Me) = DialogResult.OK Then InsertFromPreset(dlg.FileName)
         End Using
