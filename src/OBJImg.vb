@@ -1574,6 +1574,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         m_shadow_blur = img.m_shadow_blur
         m_shadowcolor = img.m_shadowcolor
         m_imageSizing = img.m_imageSizing
+        m_imgOutputSize = img.m_imgOutputSize
         m_bmp = img.m_bmp
 
     End Sub
