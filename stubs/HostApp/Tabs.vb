@@ -11,7 +11,8 @@ Public Class UcElement
     Public TabRollOver As New TabPage("Roll over")
     Public TabLink As New TabPage("Link")
     Public TabProperties As New TabPage("Properties")
-    Public Options As New OptionsTab, Actions As New ActionsTab, RollOver As New RollOverTab, Link As New LinkTab
+    Public Options As New InfoTab("Element {0} ({1}, {2})"), RollOver As New InfoTab("No roll-over image for {0}")
+    Public Actions As New ActionsTab, Link As New LinkTab
     Public Grid As New PropertyGrid With {.Dock = DockStyle.Fill}
 
     Public Sub New()
@@ -46,16 +47,19 @@ Public Class UcElement
     End Sub
 End Class
 
-Public Class OptionsTab
+''' <summary>A plain tab that tells which element it was set up for.</summary>
+Public Class InfoTab
     Inherits UserControl
     Public lblInfo As New Label With {.Location = New Point(8, 8), .AutoSize = True}
+    Private m_format As String
 
-    Public Sub New()
+    Public Sub New(ByVal format As String)
+        m_format = format
         Controls.Add(lblInfo)
     End Sub
 
     Public Sub Init(ByVal obj As CLMObject, ByVal presetName As String)
-        lblInfo.Text = "Element " & obj.objectname & " (" & presetName & ", " & obj.dllname & ")"
+        lblInfo.Text = String.Format(m_format, obj.objectname, presetName, obj.dllname)
     End Sub
 End Class
 
@@ -81,19 +85,6 @@ Public Class ActionsTab
 
     Public Sub RefreshScript()
         If m_obj IsNot Nothing Then txtScript.Text = m_obj.Kernel.LMScript.Replace(vbLf, vbCrLf)
-    End Sub
-End Class
-
-Public Class RollOverTab
-    Inherits UserControl
-    Public lblInfo As New Label With {.Location = New Point(8, 8), .AutoSize = True}
-
-    Public Sub New()
-        Controls.Add(lblInfo)
-    End Sub
-
-    Public Sub Init(ByVal obj As CLMObject, ByVal s As String)
-        lblInfo.Text = "No roll-over image for " & obj.objectname
     End Sub
 End Class
 
