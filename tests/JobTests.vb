@@ -216,6 +216,8 @@ Public Class JobTests
         Assert.Equal(RenvoDor.OBJImg.IMAGE_SIZING.STRETCH, Img(parent).m_imageSizing)
         Ctl(Of CheckBox)("chkKeepAspect").Checked = True
         Ctl(Of ComboBox)("ComboBoxOutputSize").SelectedIndex = 3
+        Key(DirectCast(Host.m_UcElement.TabPosition.Controls(0), LMTabPosition).txtH, "300", Keys.Enter)
+        Assert.Equal(160, parent.h)
         Host.m_UcElement.Link.txtLink.Text = "page2.html"
         GetType(Control).GetMethod("OnLeave", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Host.m_UcElement.Link.txtLink, New Object() {EventArgs.Empty})
         Assert.True(Ctl(Of CheckBox)("chkCanBeParent").Checked)
@@ -253,8 +255,13 @@ Public Class JobTests
         StartHost()
         Dim obj As CLMObject = Host.InsertImage()
         Host.DropFile(WriteImage("photo.png", 400, 200))
-        Ctl(Of ComboBox)("ComboBorderLineStyle").SelectedIndex = 3
-        Ctl(Of CheckBox)("CheckShadow").Checked = True
+        Dim number As Integer = 2
+        For Each field In GetType(RenvoDor.OBJImg).GetFields().Where(Function(f) f.FieldType Is GetType(Integer) OrElse f.FieldType.IsEnum)
+            number += 1
+            field.SetValue(Img(obj), If(field.FieldType.IsEnum, [Enum].ToObject(field.FieldType, number Mod 4), CObj(number)))
+        Next
+        Img(obj).m_border_radius_check = True : Img(obj).m_shadow_check = True : Img(obj).m_expandonclick = True
+        Img(obj).m_border_color = "GlobalColor3" : Img(obj).m_shadowcolor = Color.Teal : Img(obj).m_srcfilename = "source.png"
         Assert.Contains("photo.png", Host.StatusLabel.Text)
         Dim copy As CLMObject = Host.Duplicate()
         Assert.Equal("Img2", copy.objectname)
