@@ -37,7 +37,7 @@ Public Class MainForm
         Dim status As New StatusStrip
         status.Items.Add(StatusLabel)
         m_UcElement.Dock = DockStyle.Right
-        m_UcElement.Width = 360
+        m_UcElement.Width = 410
         m_UcElement.TabPosition.Controls.Add(tabPosition)
         Canvas.Dock = DockStyle.Fill
         Canvas.Host = Me
