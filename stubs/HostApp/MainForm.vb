@@ -6,12 +6,11 @@ Imports LMWebCreatorKernelRes11
 Public Class MainForm
     Inherits Form
 
-    Public Kernel As New CLMKernel
+    Public WithEvents Kernel As New CLMKernel
     Public m_UcElement As New UcElement
     Public Canvas As New PageCanvas
     Public Selected As CLMObject
     Public StatusLabel As New ToolStripStatusLabel
-    Private WithEvents kernelEvents As CLMKernel
     Private WithEvents tabPosition As New LMTabPosition
 
     Public Sub New(ByVal pageFile As String)
@@ -19,7 +18,6 @@ Public Class MainForm
         Kernel.ProjectPath = Path.GetDirectoryName(Kernel.PageFile)
         Kernel.WebPath = Path.Combine(Kernel.ProjectPath, "web")
         If CoreCtx.IsMobile Then Kernel.Body.w = 320 : Kernel.Body.h = 480
-        kernelEvents = Kernel
         Text = "HostApp - " & Path.GetFileName(pageFile) & If(CoreCtx.IsMobile, " (mobile)", "")
         ClientSize = New Size(1180, 720)
 
@@ -158,7 +156,7 @@ Public Class MainForm
         Kernel.ReflectSizeChange(obj.objectname)
     End Sub
 
-    Private Sub kernelEvents_Changed(ByVal name As String) Handles kernelEvents.PropertyChanged, kernelEvents.SizeChanged
+    Private Sub Kernel_Changed(ByVal name As String) Handles Kernel.PropertyChanged, Kernel.SizeChanged
         If CoreCtx.IsMobile Then PlaceFloatingBoxs()
         tabPosition.RefreshFields()
         If Selected IsNot Nothing Then StatusLabel.Text = Selected.objectname & "  " & Selected.Manage.GetInfo()
@@ -166,7 +164,7 @@ Public Class MainForm
         Canvas.Invalidate()
     End Sub
 
-    Private Sub kernelEvents_FloatingBoxsPlaced() Handles kernelEvents.FloatingBoxsPlaced
+    Private Sub Kernel_FloatingBoxsPlaced() Handles Kernel.FloatingBoxsPlaced
         PlaceFloatingBoxs()
     End Sub
 
