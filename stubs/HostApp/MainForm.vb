@@ -128,8 +128,13 @@ Public Class MainForm
         Selected = obj
         m_UcElement.ShowElement(obj)
         If obj IsNot Nothing Then obj.Manage.SetTabPosition(tabPosition)
-        StatusLabel.Text = If(obj Is Nothing, "", obj.objectname & "  " & obj.Manage.GetInfo())
+        ShowStatus()
         Canvas.Invalidate()
+    End Sub
+
+    ''' <summary>The status bar: the selected element's name and its file.</summary>
+    Private Sub ShowStatus()
+        StatusLabel.Text = If(Selected Is Nothing, "", Selected.objectname & "  " & Selected.Manage.GetInfo())
     End Sub
 
     ''' <summary>A file dropped on the page: the selected element takes it, or a new one when none is selected.</summary>
@@ -159,7 +164,7 @@ Public Class MainForm
     Private Sub Kernel_Changed(ByVal name As String) Handles Kernel.PropertyChanged, Kernel.SizeChanged
         If CoreCtx.IsMobile Then PlaceFloatingBoxs()
         tabPosition.RefreshFields()
-        If Selected IsNot Nothing Then StatusLabel.Text = Selected.objectname & "  " & Selected.Manage.GetInfo()
+        ShowStatus()
         m_UcElement.RefreshGrid()
         Canvas.Invalidate()
     End Sub
