@@ -41,7 +41,7 @@ Public Class MainForm
         Canvas.Host = Me
         Controls.AddRange(New Control() {Canvas, m_UcElement, status, menu})
         MainMenuStrip = menu
-        If File.Exists(Kernel.PageFile) Then OpenPage()
+        OpenPage()
     End Sub
 
     Private Shared Function Item(ByVal text As String, ByVal key As Keys, ByVal action As Action) As ToolStripItem
@@ -217,8 +217,9 @@ Public Class MainForm
         Kernel.PageVersion = CLMKernel.CurrentVersion
     End Sub
 
-    ''' <summary>Reads the page again; each element's Load runs with the page's version in force.</summary>
+    ''' <summary>Reads the page again (nothing while its file does not exist); each element's Load runs with the page's version in force.</summary>
     Public Sub OpenPage()
+        If Not File.Exists(Kernel.PageFile) Then Exit Sub
         Kernel.Objects.Clear() : Kernel.Body.Children.Clear() : Kernel.LMScript = ""
         Dim fio As New KernFileIO.KernFileIO(Kernel.PageFile, False)
         Dim line As String = ""
@@ -314,13 +315,14 @@ Public Class MainForm
     End Sub
 End Class
 
-''' <summary>The page: draws every element with its plug-in's Draw; a click selects, a dropped file goes to DropFile.</summary>
+''' <summary>The page: draws every element with its plug-in's Draw; a click takes the focus and selects, a dropped file goes to DropFile.</summary>
 Public Class PageCanvas
     Inherits Panel
     Public Host As MainForm
 
     Public Sub New()
         DoubleBuffered = True
+        SetStyle(ControlStyles.Selectable, True)
         AllowDrop = True
         BackColor = Color.DimGray
         AutoScroll = True
@@ -349,6 +351,7 @@ Public Class PageCanvas
     End Sub
 
     Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
+        Focus()
         Host.SelectElement(Boxes(Host.Kernel.Body, 10, 10).Where(Function(b) b.Item2.Contains(e.Location)).Select(Function(b) b.Item1).LastOrDefault())
         MyBase.OnMouseDown(e)
     End Sub
