@@ -532,6 +532,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         gPath.AddLine(wi - 1 - Radius, hi - 1, wi - 1, hi - 1)
         gPath.AddLine(wi - 1, hi - 1, wi - 1, hi - 1 - Radius)
         gr_dest.FillPath(br, gPath)
+        gr_dest.Dispose() : br.Dispose()
 
         Return bmp2
     End Function
@@ -585,6 +586,8 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         grflou.CompositingMode = Drawing2D.CompositingMode.SourceCopy
         grflou.FillPath(fbr, path)
         grflou.CompositingMode = Drawing2D.CompositingMode.SourceOver
+        grframe.Dispose() : bmp2.Dispose() : grshadow.Dispose() : bmpshadow.Dispose() : grflou.Dispose()
+        fbr.Dispose() : fshadowbr.Dispose() : path.Dispose() : path1.Dispose() : myMatrix.Dispose()
 
         Return bmpflou
 
@@ -837,6 +840,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
             If m_shadow_check Then
                 Dim shadow As Bitmap = BuildShadow(ww, hh)
                 graf.DrawImage(shadow, xx, yy)
+                shadow.Dispose()
             End If
             If m_border_radius_check Or m_shadow_check Then
                 Dim newW As Integer = ww, newH As Integer = hh
@@ -854,8 +858,10 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
                 ' Corners are cut into the bitmap only when there is no border. With a border,
                 ' Draw2 draws the rounded outline instead.
                 If m_border_radius_check And m_border_style = 0 Then
-                    Dim bmpround As CBmp = MakeRoundedCorners(m_bmp.GetCopyBitmap, m_border_radius, newW, newH)
+                    Dim bmpcopy As Bitmap = m_bmp.GetCopyBitmap
+                    Dim bmpround As CBmp = MakeRoundedCorners(bmpcopy, m_border_radius, newW, newH)
                     Draw2(graf, bmpround, xx, yy, newW, newH)
+                    bmpround.Clear() : bmpcopy.Dispose()
                 Else
                     Draw2(graf, m_bmp, xx, yy, newW, newH)
                 End If
@@ -984,8 +990,8 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         If m_shadow_check Then
             Dim strboxshadow As String
             strboxshadow = "box-shadow:" & CStr(m_shadow_hozizontal) & "px " & CStr(m_shadow_vertical) & "px " & CStr(m_shadow_blur) & "px rgba(" & _
-                    Microsoft.VisualBasic.Right("00" & Hex(m_shadowcolor.R), 2) & "," & Microsoft.VisualBasic.Right("00" & Hex(m_shadowcolor.G), 2) & "," & _
-                    Microsoft.VisualBasic.Right("00" & Hex(m_shadowcolor.B), 2) & ",0.5);"
+                    m_shadowcolor.R & "," & m_shadowcolor.G & "," & _
+                    m_shadowcolor.B & "," & Replace(Format((m_shadowcolor.A / 255), "0.0"), ",", ".") & ");"
             CSSBoxShadow = strboxshadow & "-webkit-" & strboxshadow & "-moz-" & strboxshadow
         Else
             ' With no shadow the offsets are zeroed so the inner size is not reduced.
@@ -1121,7 +1127,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
 
         Try
             Dim bitmp As Bitmap = New Bitmap(filename)
-            If (bitmp.Height <= 0) Or (bitmp.Width <= 0) Then Return filename
+            If (bitmp.Height <= 0) Or (bitmp.Width <= 0) Then bitmp.Dispose() : Return filename
             Dim ratio As Double = bitmp.Width / bitmp.Height
             Dim isHeight As Boolean = False
             Dim displayedSize As Integer = 0
@@ -1140,11 +1146,11 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
             End If
 
             ' Don't resize if displayedSize is near to the original.
-            If (displayedSize + BASESIZE_WIDTH) >= originalSize Then Return filename
+            If (displayedSize + BASESIZE_WIDTH) >= originalSize Then bitmp.Dispose() : Return filename
 
             ' Use BASESIZE as a reference to resize.
             ' Don't create images bigger than BASESIZE*NUMBER_RESIZES
-            If (displayedSize > (1680)) Then Return filename
+            If (displayedSize > (1680)) Then bitmp.Dispose() : Return filename
 
             Dim resizeTo As Integer = 0
             Dim newFilenamePath As String = ""
@@ -1158,7 +1164,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
                     Exit For
                 End If
             Next
-            If (resizeTo = 0) Then Return filename
+            If (resizeTo = 0) Then bitmp.Dispose() : Return filename
 
             Dim NewWidth As Integer = 0, NewHeight As Integer = 0
 
@@ -1297,6 +1303,8 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
                         imgOutput.Save(filenameRelTo, fileFormat)
                         imgOutput.Dispose()
 
+                    Else
+                        bitm.Dispose()
                     End If
                 End If
             End If
@@ -1387,12 +1395,12 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
             imageOut.Export(filenameTmp, Imaging.ImageFormat.Png)
             imageOut.Clear()
             imageOut = Nothing
-
+        Catch ex As Exception
+            Return ""
+        Finally
             m_shadow_check = shadow
             m_border_radius_check = border
             m_border_style = borderstyle
-        Catch ex As Exception
-            Return ""
         End Try
         Return m_vbh.OptimiseFileCompare(m_kernel, filenameAbs, filenameTmp)
     End Function
@@ -1575,7 +1583,9 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         m_shadowcolor = img.m_shadowcolor
         m_imageSizing = img.m_imageSizing
         m_imgOutputSize = img.m_imgOutputSize
-        m_bmp = img.m_bmp
+        ' The copy gets its own bitmap, so a regenerate of one object leaves the other's alone.
+        m_bmp = New LMUtilRes11.CBmp()
+        ReGenerate()
 
     End Sub
 

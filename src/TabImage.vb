@@ -149,9 +149,12 @@ Public Class TabImage
         Dim nMaskCount As Integer
 
         Dim fImgSel As New FormSelectImage(m_kernel)
-        ' The first open form is the owner of the modal dialog.
+        ' The first open form is the owner of the modal dialog. It is released once closed; its
+        ' result and selection are still read below.
         Dim frm As Form = Application.OpenForms(0)
-        If fImgSel.ShowDialog(frm) <> Windows.Forms.DialogResult.OK Then Exit Sub
+        fImgSel.ShowDialog(frm)
+        fImgSel.Dispose()
+        If fImgSel.DialogResult <> Windows.Forms.DialogResult.OK Then Exit Sub
         If fImgSel.m_ImageSelect Is Nothing Then Exit Sub
 
         ' Undo is recorded only after the dialog returns OK with a selection, so a cancel leaves
@@ -466,25 +469,26 @@ Public Class TabImage
     End Sub
 
     Private Sub butUrl_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butUrl.Click
-        Dim fUrl As New FormURL(m_kernel)
+        Using fUrl As New FormURL(m_kernel)
 
-        ' The current name is prefilled as a URL only when it contains no backslash, meaning it is
-        ' not a local Windows path.
-        If txtFilename.Text.IndexOf("\") = -1 Then
-            fUrl.txtURL.Text = txtFilename.Text
-        End If
-        Dim frm As Form = Application.OpenForms(0)
-        fUrl.ShowDialog(frm)
-        If fUrl.DialogResult = Windows.Forms.DialogResult.OK Then
-            Dim u As String
-            m_kernel.PushUndoModifyObject(m_objwrp)
-            u = fUrl.txtURL.Text
-            If (u = "") Then Exit Sub
-            If (u = txtFilename.Text) Then Exit Sub
-            m_img.Filename = u
-            FillImageTab()
-            UpdatePreview()
-        End If
+            ' The current name is prefilled as a URL only when it contains no backslash, meaning it is
+            ' not a local Windows path.
+            If txtFilename.Text.IndexOf("\") = -1 Then
+                fUrl.txtURL.Text = txtFilename.Text
+            End If
+            Dim frm As Form = Application.OpenForms(0)
+            fUrl.ShowDialog(frm)
+            If fUrl.DialogResult = Windows.Forms.DialogResult.OK Then
+                Dim u As String
+                u = fUrl.txtURL.Text
+                If (u = "") Then Exit Sub
+                If (u = txtFilename.Text) Then Exit Sub
+                m_kernel.PushUndoModifyObject(m_objwrp)
+                m_img.Filename = u
+                FillImageTab()
+                UpdatePreview()
+            End If
+        End Using
 
     End Sub
 

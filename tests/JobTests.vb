@@ -151,7 +151,7 @@ Public Class JobTests
 
         Dim html As String = File.ReadAllText(Host.Publish())
         Assert.Contains("#Img1Inner {position: absolute;width:226px;height:166px;border: 2px solid rgba(0,0,0,1.0);border-radius:10px;", html)
-        Assert.Contains("box-shadow:10px 10px 5px rgba(00,00,00,0.5);", html)
+        Assert.Contains("box-shadow:10px 10px 5px rgba(0,0,0,0.5);", html)
         Assert.Contains("<img id='Img1Inner' src='images/big_LMResized_1.jpg'", html)
         Using reduced As New Bitmap(Path.Combine(Folder, "web", "images", "big_LMResized_1.jpg"))
             Assert.Equal(240, reduced.Height)
