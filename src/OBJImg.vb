@@ -1066,7 +1066,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
 
                 Case IMAGE_SIZING.STRETCH
 
-                    If CType(m_objectwrp, LMHypKernelWrp11.CLMObject).IsFullWidth Then
+                    If m_objectwrp.IsFullWidth Then
                         InnerSize = ("width:100%;")
                     Else
                         InnerSize = "width:" & w - shadow_hozizontal & "px;"
@@ -1150,7 +1150,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
 
             ' Use BASESIZE as a reference to resize.
             ' Don't create images bigger than BASESIZE*NUMBER_RESIZES
-            If (displayedSize > (1680)) Then bitmp.Dispose() : Return filename
+            If (displayedSize > (BASESIZE_WIDTH * NumberOfResize)) Then bitmp.Dispose() : Return filename
 
             Dim resizeTo As Integer = 0
             Dim newFilenamePath As String = ""
@@ -1229,9 +1229,8 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         Try
             If m_filename <> "" Then
                 Dim f As Integer = GetFileLocation(m_filename)
-                ' 1 and 4 are the values declared as GFL_LOCAL and GFL_UNC. Other locations
-                ' are left alone.
-                If (f <> 1) And (f <> 4) Then Exit Sub
+                ' Locations other than local and UNC are left alone.
+                If (f <> GFL_LOCAL) And (f <> GFL_UNC) Then Exit Sub
                 Dim fileLoc As FileInfo = New FileInfo(m_filename) ' source
                 Dim ext As String = fileLoc.Extension.ToLower()
                 If Not (validExtensions.Contains(ext)) Then Exit Sub
@@ -1242,7 +1241,6 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
                     Dim er As Integer = m_kernel.GetExportName(m_filename, filenameRelTo)
                     If (er <> 0) And (er <> 1) Then
 
-                        filenameRelTo = filenameRelTo
                         fileLoc = New FileInfo(filenameRelTo)
                         IO.Directory.CreateDirectory(fileLoc.DirectoryName)
                         Dim ok As Boolean = False
@@ -1327,7 +1325,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         If m_filename <> "" Then
 
             Dim f As Integer = GetFileLocation(m_filename)
-            If (f <> 1) And (f <> 4) Then Return m_filename
+            If (f <> GFL_LOCAL) And (f <> GFL_UNC) Then Return m_filename
             Dim fileLoc As FileInfo = New FileInfo(m_filename)
             Dim ext As String = fileLoc.Extension.ToLower()
 
@@ -1749,7 +1747,6 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
     Protected Overrides Sub ApplyPropertyBagToObject(ByRef jsonDataContent As LitJson.JsonData)
         MyBase.ApplyPropertyBagToObject(jsonDataContent)
 
-        Dim _DefaultImg As String = ""
         Try
             ' case of default image
             If jsonDataContent.Contains("imgFile") AndAlso CStr(jsonDataContent("imgFile")) <> "NULL" Then
