@@ -31,7 +31,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
     Public m_border_radius As Integer = 10
 
     Public m_shadow_check As Boolean = False
-    Public m_shadow_hozizontal As Integer = 10
+    Public m_shadow_horizontal As Integer = 10
     Public m_shadow_vertical As Integer = 10
     Public m_shadow_blur As Integer = 5
     Public m_shadowcolor As Color = Color.FromArgb(128, 0, 0, 0)
@@ -145,12 +145,12 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
                 Dim w As Integer = m_bmp.Width, h As Integer = m_bmp.Height
                 Dim parentObj As LMHypKernelWrp11.CLMObject = DirectCast(m_objectwrp.GetParentObject, LMHypKernelWrp11.CLMObject)
 
-                Dim topPadding, rightPadding, bottonPadding, leftPadding As Integer
+                Dim topPadding, rightPadding, bottomPadding, leftPadding As Integer
 
-                parentObj.GetPadding(topPadding, rightPadding, bottonPadding, leftPadding)
+                parentObj.GetPadding(topPadding, rightPadding, bottomPadding, leftPadding)
                 Dim parentContainerWidth As Integer = (parentObj.w - (rightPadding + leftPadding))
 
-                Dim parentContainerHeight As Integer = (parentObj.h - (topPadding + bottonPadding))
+                Dim parentContainerHeight As Integer = (parentObj.h - (topPadding + bottomPadding))
 
 
                 ' If not currently set, set the image width and height from the default size of the image
@@ -314,7 +314,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
                     param_list = param.Split(" "c)
                     m_border_radius_check = CBool(param_list(0))
                     m_border_radius = CInt(param_list(1))
-                    m_shadow_hozizontal = CInt(param_list(2))
+                    m_shadow_horizontal = CInt(param_list(2))
                     m_shadow_vertical = CInt(param_list(3))
                     m_shadow_blur = CInt(param_list(4))
                     ' Lines with only five fields have no border settings, and the border
@@ -339,7 +339,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
                 m_border_color = "ARGB:FF000000"
                 m_border_radius_check = False
                 m_border_radius = 10
-                m_shadow_hozizontal = 10
+                m_shadow_horizontal = 10
                 m_shadow_vertical = 10
                 m_shadow_blur = 5
                 m_shadow_check = False
@@ -402,7 +402,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
 
         ' CInt(True) is -1 in VB, so the minus sign writes 1 or 0, and Load's CBool reads both
         ' back.
-        fio.WriteString(-CInt(m_border_radius_check) & " " & m_border_radius & " " & m_shadow_hozizontal & " " & m_shadow_vertical & " " & m_shadow_blur & " " & m_border_style & " " & m_border_thickness & " " & m_border_color)
+        fio.WriteString(-CInt(m_border_radius_check) & " " & m_border_radius & " " & m_shadow_horizontal & " " & m_shadow_vertical & " " & m_shadow_blur & " " & m_border_style & " " & m_border_thickness & " " & m_border_color)
         fio.WriteString(-CInt(m_shadow_check) & " " & m_shadowcolor.A & " " & m_shadowcolor.R & " " & m_shadowcolor.G & " " & m_shadowcolor.B)
         fio.WriteString(m_imgOutputSize.ToString)
         Return True
@@ -436,23 +436,23 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         Dim eventAction As String = ObjectName & ".PopUp();"
 
         Dim oldArray As String() = Nothing
-        Dim exitingvalue As String
+        Dim existingvalue As String
         m_scriptparser.GetEventActionInFunction(m_kernel.LMScript, eventName, oldArray)
         Dim indexempty As Integer = -1, ii As Integer
         If m_expandonclick Then
-            Dim trv As Boolean = False
+            Dim found As Boolean = False
             If oldArray Is Nothing Then
                 indexempty = 0
             Else
-                For Each exitingvalue In oldArray
-                    If exitingvalue = eventAction Then
-                        trv = True
+                For Each existingvalue In oldArray
+                    If existingvalue = eventAction Then
+                        found = True
                         Exit For
                     End If
                 Next
-                If Not trv Then indexempty = oldArray.Count
+                If Not found Then indexempty = oldArray.Count
             End If
-            If Not trv Then
+            If Not found Then
                 ' On an empty list indexempty is 0, so ReDim Preserve of Nothing creates a
                 ' one-slot array. Otherwise the action is appended after the last entry.
                 ReDim Preserve oldArray(indexempty)
@@ -461,14 +461,14 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
             End If
         Else
             If oldArray IsNot Nothing Then
-                Dim trv As Boolean = False
-                For Each exitingvalue In oldArray
-                    If exitingvalue = eventAction Then
-                        trv = True
+                Dim found As Boolean = False
+                For Each existingvalue In oldArray
+                    If existingvalue = eventAction Then
+                        found = True
                         Exit For
                     End If
                 Next
-                If trv Then
+                If found Then
                     ii = 0 : Dim ic As Integer = 0
                     indexempty = oldArray.Count
                     ' The new array has one slot fewer. Example: three actions with one match
@@ -543,7 +543,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
     ''' </summary>
     Public Function BuildShadow(ByVal wi As Integer, ByVal hi As Integer) As Bitmap
 
-        Dim w As Integer = wi - m_shadow_hozizontal
+        Dim w As Integer = wi - m_shadow_horizontal
         Dim h As Integer = hi - m_shadow_vertical
 
         ' The shape shrinks by the offset and half the blur, so after the move it still ends
@@ -564,7 +564,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         Dim myMatrix As New Matrix()
         ' The copy is moved by the offset plus half the blur, the same amount taken off the
         ' size above.
-        myMatrix.Translate(m_shadow_hozizontal + (m_shadow_blur / 2 + 0.5), m_shadow_vertical + (m_shadow_blur / 2 + 0.5))
+        myMatrix.Translate(m_shadow_horizontal + (m_shadow_blur / 2 + 0.5), m_shadow_vertical + (m_shadow_blur / 2 + 0.5))
 
         Dim bmpshadow As Bitmap = New Bitmap(wi, hi, Imaging.PixelFormat.Format32bppArgb)
         Dim grshadow As Graphics = Graphics.FromImage(bmpshadow)
@@ -732,22 +732,22 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
                     ' Each of the two strokes is a third of the thickness. Example: thickness
                     ' 6 gives 2-pixel lines, the outer path at xi+1 and the inner path at
                     ' xi+5, with a 2-pixel gap between them.
-                    Dim m_realsize As Integer = m_border_thickness / 3
-                    Dim pen1 As New Pen(col, m_realsize)
+                    Dim lineWidth As Integer = m_border_thickness / 3
+                    Dim pen1 As New Pen(col, lineWidth)
                     pen1.DashStyle = Drawing2D.DashStyle.Solid
-                    Dim newX As Integer = Int(xi + m_realsize / 2)
-                    Dim newY As Integer = Int(yi + m_realsize / 2)
-                    Dim newW As Integer = Int(wi - m_realsize)
-                    Dim newH As Integer = Int(hi - m_realsize)
+                    Dim newX As Integer = Int(xi + lineWidth / 2)
+                    Dim newY As Integer = Int(yi + lineWidth / 2)
+                    Dim newW As Integer = Int(wi - lineWidth)
+                    Dim newH As Integer = Int(hi - lineWidth)
                     Dim path As New GraphicsPath()
-                    AddRoundRect(path, newX, newY, newW, newH, m_realsize)
+                    AddRoundRect(path, newX, newY, newW, newH, lineWidth)
                     graf.DrawPath(pen1, path)
                     path = New GraphicsPath()
-                    newX = Int(xi + m_border_thickness - m_realsize / 2)
-                    newY = Int(yi + m_border_thickness - m_realsize / 2)
-                    newW = Int(wi - 2 * m_border_thickness + m_realsize)
-                    newH = Int(hi - 2 * m_border_thickness + m_realsize)
-                    AddRoundRect(path, newX, newY, newW, newH, m_realsize)
+                    newX = Int(xi + m_border_thickness - lineWidth / 2)
+                    newY = Int(yi + m_border_thickness - lineWidth / 2)
+                    newW = Int(wi - 2 * m_border_thickness + lineWidth)
+                    newH = Int(hi - 2 * m_border_thickness + lineWidth)
+                    AddRoundRect(path, newX, newY, newW, newH, lineWidth)
                     graf.DrawPath(pen1, path)
                 Case 5 ' groove
                     ' Groove and ridge pair the colour with one a third as bright. The two
@@ -845,7 +845,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
             If m_border_radius_check Or m_shadow_check Then
                 Dim newW As Integer = ww, newH As Integer = hh
                 If m_shadow_check Then
-                    newW -= m_shadow_hozizontal : newH -= m_shadow_vertical
+                    newW -= m_shadow_horizontal : newH -= m_shadow_vertical
                     ' An offset as large as the box would leave no room, so that side goes
                     ' back to the full size.
                     If newW <= 0 Then
@@ -930,7 +930,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
     End Sub
 
     Public Overrides Function ExportCSSObject(ByVal fio As KernFileIO.KernFileIO, ByVal strCSSObj As String, ByVal strCSSFrame As String, ByVal userid As String, ByVal zindex As Integer, ByVal visible As Boolean, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal h As Integer) As Boolean
-        Dim shadow_vertical = m_shadow_vertical, shadow_hozizontal = m_shadow_hozizontal
+        Dim shadow_vertical = m_shadow_vertical, shadow_horizontal = m_shadow_horizontal
         ' With no stored popup size, the popup fits within 800x800. Without keep-ratio it is
         ' exactly 800x800.
         If m_PopupW <= 0 Or m_PopupH <= 0 Then
@@ -946,12 +946,12 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
 
         Dim ptop As Integer = 0, pright As Integer = 0, pbottom As Integer = 0, pleft As Integer = 0
         GetPadding(ptop, pright, pbottom, pleft)
-        Dim bordorInso As Integer = 0
+        Dim borderInset As Integer = 0
         Dim CSSBorder As String = "border:0px;"
         If m_border_style > 0 Then
             ' The desktop inner size takes off both border sides and the shadow offset.
             ' Example: w 200, thickness 2, offset 10 gives a width of 186.
-            bordorInso = 2 * m_border_thickness
+            borderInset = 2 * m_border_thickness
             CSSBorder = "border: " & m_border_thickness & "px"
             Select Case (m_border_style)
                 Case 1 'solid
@@ -989,13 +989,13 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         Dim CSSBoxShadow As String = ""
         If m_shadow_check Then
             Dim strboxshadow As String
-            strboxshadow = "box-shadow:" & CStr(m_shadow_hozizontal) & "px " & CStr(m_shadow_vertical) & "px " & CStr(m_shadow_blur) & "px rgba(" & _
+            strboxshadow = "box-shadow:" & CStr(m_shadow_horizontal) & "px " & CStr(m_shadow_vertical) & "px " & CStr(m_shadow_blur) & "px rgba(" & _
                     m_shadowcolor.R & "," & m_shadowcolor.G & "," & _
                     m_shadowcolor.B & "," & Replace(Format((m_shadowcolor.A / 255), "0.0"), ",", ".") & ");"
             CSSBoxShadow = strboxshadow & "-webkit-" & strboxshadow & "-moz-" & strboxshadow
         Else
             ' With no shadow the offsets are zeroed so the inner size is not reduced.
-            shadow_hozizontal = 0 : shadow_vertical = 0
+            shadow_horizontal = 0 : shadow_vertical = 0
         End If
 
 
@@ -1031,11 +1031,11 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         MyBase.ExportCSSObject(fio, strCSSObj, strCSSFrame, userid, zindex, visible, x, y, w, h)
 
         If CoreCtx.IsMobile Then
-            Dim Inngerleft As String = "left:0px;"
-            Dim Inngertop As String = "top:0px;"
+            Dim Innerleft As String = "left:0px;"
+            Dim Innertop As String = "top:0px;"
 
-            Dim Inn_Width As Double = w / m_bmp.Width
-            Dim Inn_height As Double = h / m_bmp.Height
+            Dim scaleWidth As Double = w / m_bmp.Width
+            Dim scaleHeight As Double = h / m_bmp.Height
             Dim InnerSize As String = "width:" & m_bmp.Width & "px;"
             Dim InnerSizeH As String = "height:" & m_bmp.Height & "px;"
             Dim boxsizing As String = " box-sizing: border-box; -moz-box-sizing: border-box; -webkit-box-sizing: border-box; "
@@ -1052,14 +1052,14 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
 
                     ' Example: a 300x300 box with a 400x200 bitmap gives scales of 0.75 and
                     ' 1.5. Best fit takes 300x150 at top 75.
-                    If Inn_Width <= Inn_height Then
-                        InnerSize = "width:" & w - shadow_hozizontal & "px;"
-                        InnerSizeH = "height:" & (m_bmp.Height * Inn_Width - shadow_vertical) & "px;"
-                        Inngertop = "top:" & (h - m_bmp.Height * Inn_Width) / 2 & "px;"
+                    If scaleWidth <= scaleHeight Then
+                        InnerSize = "width:" & w - shadow_horizontal & "px;"
+                        InnerSizeH = "height:" & (m_bmp.Height * scaleWidth - shadow_vertical) & "px;"
+                        Innertop = "top:" & (h - m_bmp.Height * scaleWidth) / 2 & "px;"
                     Else
-                        InnerSize = "width:" & (m_bmp.Width * Inn_height - shadow_hozizontal) & "px;"
+                        InnerSize = "width:" & (m_bmp.Width * scaleHeight - shadow_horizontal) & "px;"
                         InnerSizeH = "height:" & (h - shadow_vertical) & "px;"
-                        Inngerleft = "left:" & (w - m_bmp.Width * Inn_height) / 2 & "px;"
+                        Innerleft = "left:" & (w - m_bmp.Width * scaleHeight) / 2 & "px;"
                     End If
 
                     strCSSInn &= "margin:0 auto;display:block;"
@@ -1069,7 +1069,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
                     If m_objectwrp.IsFullWidth Then
                         InnerSize = ("width:100%;")
                     Else
-                        InnerSize = "width:" & w - shadow_hozizontal & "px;"
+                        InnerSize = "width:" & w - shadow_horizontal & "px;"
                     End If
 
                     InnerSizeH = "height:" & h - shadow_vertical & "px;"
@@ -1077,35 +1077,35 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
 
                     ' Zoom compares the scales the other way round. The same example gives
                     ' 600x300 at left -150.
-                    If (Inn_Width >= Inn_height) Then
-                        InnerSize = "width:" & w - shadow_hozizontal & "px;"
-                        InnerSizeH = "height:" & (m_bmp.Height * Inn_Width - shadow_vertical) & "px;"
-                        Inngertop = "top:" & (h - m_bmp.Height * Inn_Width) / 2 & "px;"
+                    If (scaleWidth >= scaleHeight) Then
+                        InnerSize = "width:" & w - shadow_horizontal & "px;"
+                        InnerSizeH = "height:" & (m_bmp.Height * scaleWidth - shadow_vertical) & "px;"
+                        Innertop = "top:" & (h - m_bmp.Height * scaleWidth) / 2 & "px;"
                     Else
-                        InnerSize = "width:" & (m_bmp.Width * Inn_height - shadow_hozizontal) & "px;"
+                        InnerSize = "width:" & (m_bmp.Width * scaleHeight - shadow_horizontal) & "px;"
                         InnerSizeH = "height:" & (h - shadow_vertical) & "px;"
-                        Inngerleft = "left:" & (w - m_bmp.Width * Inn_height) / 2 & "px;"
+                        Innerleft = "left:" & (w - m_bmp.Width * scaleHeight) / 2 & "px;"
                     End If
                     strCSSInn &= "margin:0 auto;display:block;"
 
                 Case IMAGE_SIZING.MAXWIDTH
-                    If Inn_Width <= Inn_height Then
-                        InnerSize = "width:" & w - shadow_hozizontal & "px;"
-                        InnerSizeH = "height:" & (m_bmp.Height * Inn_Width - shadow_vertical) & "px;"
-                        Inngertop = "top:" & (h - m_bmp.Height * Inn_Width) / 2 & "px;"
+                    If scaleWidth <= scaleHeight Then
+                        InnerSize = "width:" & w - shadow_horizontal & "px;"
+                        InnerSizeH = "height:" & (m_bmp.Height * scaleWidth - shadow_vertical) & "px;"
+                        Innertop = "top:" & (h - m_bmp.Height * scaleWidth) / 2 & "px;"
                     Else
-                        InnerSize = "width:" & (m_bmp.Width * Inn_height - shadow_hozizontal) & "px;"
+                        InnerSize = "width:" & (m_bmp.Width * scaleHeight - shadow_horizontal) & "px;"
                         InnerSizeH = "height:" & (h - shadow_vertical) & "px;"
-                        Inngerleft = "left:" & (w - m_bmp.Width * Inn_height) / 2 & "px;"
+                        Innerleft = "left:" & (w - m_bmp.Width * scaleHeight) / 2 & "px;"
                     End If
                     strCSSInn &= "margin:0 auto;display:block;"
 
 
             End Select
-            strCSSInn = strCSSInn & InnerSize & InnerSizeH & strCSSInner & Inngertop & Inngerleft & CSSBorder & CSSBorderRadius & CSSBoxShadow & boxsizing
+            strCSSInn = strCSSInn & InnerSize & InnerSizeH & strCSSInner & Innertop & Innerleft & CSSBorder & CSSBorderRadius & CSSBoxShadow & boxsizing
             fio.WriteString("#" & userid & "Inner {" & strCSSInn & "}")
         Else
-            fio.WriteString("#" & userid & "Inner {" & strCSSInner & "width:" & w - bordorInso - shadow_hozizontal & "px;height:" & h - bordorInso - shadow_vertical & "px;" & CSSBorder & CSSBorderRadius & CSSBoxShadow & "}")
+            fio.WriteString("#" & userid & "Inner {" & strCSSInner & "width:" & w - borderInset - shadow_horizontal & "px;height:" & h - borderInset - shadow_vertical & "px;" & CSSBorder & CSSBorderRadius & CSSBoxShadow & "}")
         End If
 
 
@@ -1575,7 +1575,7 @@ Public Class OBJImg : Inherits KernelManageObject.CLMManageObject
         m_border_radius_check = img.m_border_radius_check
         m_border_radius = img.m_border_radius
         m_shadow_check = img.m_shadow_check
-        m_shadow_hozizontal = img.m_shadow_hozizontal
+        m_shadow_horizontal = img.m_shadow_horizontal
         m_shadow_vertical = img.m_shadow_vertical
         m_shadow_blur = img.m_shadow_blur
         m_shadowcolor = img.m_shadowcolor
