@@ -4,7 +4,6 @@ Imports LMUtilRes11
 Imports LMWebCreatorCommon
 Imports LMWebCreatorKernelRes11
 Imports LMHypKernelWrp11
-Imports System.IO
 
 ''' <summary>
 ''' Property tab for one image element. The constructor binds it to an OBJImg and its CLMObject.
@@ -37,7 +36,6 @@ Public Class TabImage
         lang = sTmps(0)
         slang = sTmps(1)
         InitializeComponent()
-        Dim fi As New FileInfo(Application.ExecutablePath)
         butMask.Visible = True
         If Not CoreCtx.IsMobile Then
 
@@ -239,8 +237,7 @@ Public Class TabImage
     Public Sub butFNSelUp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butFNSelUp.Click
 
         Dim Rect As Rectangle
-        Dim sfilename_ As String = OpenFile.GetImageFile(Me, txtFilename.Text, True)
-        Dim sfilename As String = sfilename_
+        Dim sfilename As String = OpenFile.GetImageFile(Me, txtFilename.Text, True)
         If sfilename = "" Then Exit Sub
         ' Choosing the same file again makes no change and pushes no undo step.
         If (sfilename = txtFilename.Text) Then Exit Sub
@@ -258,7 +255,6 @@ Public Class TabImage
             m_kernel.ReflectSizeChange(m_objwrp.objectname)
         End If
 
-        Dim tctl As TabControl = Parent.Parent
         Dim TP As TabPage = GetTabPage()
         Dim TabPos As LMTabPosition = TP.Controls(0)
         TabPos.m_propWsurH = m_img.GetProp
@@ -296,7 +292,6 @@ Public Class TabImage
                 End If
             End If
 
-            Dim tctl As TabControl = Parent.Parent
             Dim TP As TabPage = GetTabPage()
             Dim TabPos As LMTabPosition = TP.Controls(0)
             TabPos.m_proportionnal = chkKeepAspect.Checked
@@ -360,9 +355,7 @@ Public Class TabImage
         If nMaskCount = 0 Then panMaskColors.Visible = False Else panMaskColors.Visible = True
         Dim i As Integer
         For i = 0 To nMaskCount - 1
-            Dim imgFile As String = m_img.m_masks(i).filename
             Dim color As String = m_img.m_masks(i).maskcolor.name
-            Dim mask As Mask = Nothing
             Select Case i
                 Case 0
                     UcLibColorCombo1.Couleur = color
@@ -374,7 +367,7 @@ Public Class TabImage
         Next
     End Sub
 
-    Private Sub UcLibColorComboR1_SettingChanged() Handles UcLibColorCombo1.SettingChanged
+    Private Sub UcLibColorCombo1_SettingChanged() Handles UcLibColorCombo1.SettingChanged
         If (Not m_blnInitDone) Then Exit Sub
         m_kernel.PushUndoModifyObject(m_objwrp)
         Dim nMaskCount As Integer = m_img.m_masks.Count()
@@ -399,7 +392,7 @@ Public Class TabImage
         If (CanRegenerate) Then m_img.ReGenerate()
         UpdatePreview()
     End Sub
-    Private Sub UcLibColorComboR2_SettingChanged() Handles UcLibColorCombo2.SettingChanged
+    Private Sub UcLibColorCombo2_SettingChanged() Handles UcLibColorCombo2.SettingChanged
         If (Not m_blnInitDone) Then Exit Sub
         m_kernel.PushUndoModifyObject(m_objwrp)
         Dim nMaskCount As Integer = m_img.m_masks.Count()
@@ -569,13 +562,12 @@ Public Class TabImage
         ' The popup size fields are usable only while expand-on-click is checked.
         panelExpandOnClick.Enabled = chkExpandOnClick.Checked
         m_kernel.PushUndoModifyObject(m_objwrp)
-        ' Same encoding as m_keepratio: checked is stored as 1 and unchecked as 0.
-        m_img.m_expandonclick = -CType(chkExpandOnClick.Checked, Integer)
+        m_img.m_expandonclick = chkExpandOnClick.Checked
         m_img.ExpandPopupSyncroJavscript()
         m_kernel.ReflectSizeChange(m_objwrp.objectname)
     End Sub
 
-    Private Sub ComboBorderStyle_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboBorderLineStyle.SelectedIndexChanged
+    Private Sub ComboBorderLineStyle_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboBorderLineStyle.SelectedIndexChanged
         If (Not m_blnInitDone) Then Exit Sub
         m_kernel.PushUndoModifyObject(m_objwrp)
         m_img.m_border_style = ComboBorderLineStyle.SelectedIndex
