@@ -19,7 +19,7 @@ Public Class ImgPropertyClass
 #End Region
 
 
-#Region "init/ternimate"
+#Region "init/terminate"
     Public Sub New(ByVal objet As LMHypKernelWrp11.CLMObject, ByVal manobjet As CLMManageObject)
         MyBase.New()
         SetObjectBase(objet)
@@ -124,7 +124,7 @@ Public Class ImgPropertyClass
                 ' gives 0.75, so a width of 301 gives Int(225.75) = 225. Int truncates rather than
                 ' rounds. A zero bitmap width makes the factor infinite, and CInt then throws
                 ' before any undo entry is pushed.
-                factor = CType(m_img.m_bmp.Height, Double) / CType(m_img.m_bmp.Width, Double)
+                factor = m_img.m_bmp.Height / m_img.m_bmp.Width
                 h = CInt(Int(w * factor))
                 objectname = m_object.objectname
                 ' The page change and the object change are grouped between these marks, and both
@@ -182,7 +182,7 @@ Public Class ImgPropertyClass
                 ' The factor is the bitmap's width over its height. For example, a 800x600 bitmap
                 ' gives 1.333, so a height of 150 gives a width of 200. A zero bitmap height
                 ' throws at CInt before the undo entry.
-                factor = CType(m_img.m_bmp.Width, Double) / CType(m_img.m_bmp.Height, Double)
+                factor = m_img.m_bmp.Width / m_img.m_bmp.Height
                 w = CInt(Int(h * factor))
                 objectname = m_object.objectname
                 m_kernel.UndoPropertyMarkBegin(True)
@@ -320,7 +320,7 @@ Public Class ObjectPropertyDescriptor
 
 #End Region
 
-#Region "init/ternimate"
+#Region "init/terminate"
 
     Public Sub New(ByRef basePropertyDescriptor As PropertyDescriptor, ByVal _object As LMHypKernelWrp11.CLMObject, ByVal _img As OBJImg)
         MyBase.New(basePropertyDescriptor, _object)
